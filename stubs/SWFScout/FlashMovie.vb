@@ -97,9 +97,9 @@ Public MustInherit Class FlashMovie
         t.UI(1, 1) : t.UI(fillMode, 1) : t.UI(fillImage, 2)
         ' The matrix scales the image to the rectangle and moves it to its top-left corner.
         Dim sx = CInt(w * 65536L \ size(0)), sy = CInt(h * 65536L \ size(1)), e = SwfWriter.Width(w, h)
-        t.Bits(1, 1) : t.Pair(sx, sy) : t.Bits(0, 1) : t.Pair(r(0), r(2)) : t.Align()
+        t.Bits(1, 1) : t.Fields(sx, sy) : t.Bits(0, 1) : t.Fields(r(0), r(2)) : t.Align()
         t.UI(0, 1) : t.Bits(1, 4) : t.Bits(0, 4) ' no line styles; one fill bit
-        t.Bits(5, 6) : t.Pair(r(0), r(2)) : t.Bits(1, 1) ' move to the corner, fill 1
+        t.Bits(5, 6) : t.Fields(r(0), r(2)) : t.Bits(1, 1) ' move to the corner, fill 1
         Dim edges = {w, 0, 0, h, -w, 0, 0, -h}
         For i = 0 To 6 Step 2
             t.Bits(&H3, 2) : t.Bits(e - 2, 4) : t.Bits(1, 1) : t.Bits(edges(i), e) : t.Bits(edges(i + 1), e)
@@ -206,19 +206,18 @@ Friend Class SwfWriter
         Next
     End Sub
 
-    ' Two signed values after the bit count that holds both.
-    Public Sub Pair(a As Integer, b As Integer)
-        Dim n = Width(a, b)
-        Bits(n, 5) : Bits(a, n) : Bits(b, n)
-    End Sub
-
-    Public Sub Rect(r As Integer())
-        Dim n = Width(r)
+    ' Signed values after the bit count that holds them all.
+    Public Sub Fields(ParamArray values() As Integer)
+        Dim n = Width(values)
         Bits(n, 5)
-        For Each v In r
+        For Each v In values
             Bits(v, n)
         Next
-        Align()
+    End Sub
+
+    ' A RECT, which ends on a whole byte.
+    Public Sub Rect(r As Integer())
+        Fields(r) : Align()
     End Sub
 
     ' The bits a signed field needs to hold every value.
