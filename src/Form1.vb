@@ -36,9 +36,9 @@ Public Class Form1
 
         Dim ShapeIndex
         ShapeIndex = FlashMovie.AddShape()
-        FlashMovie.SHAPE_Rectangle(0, 0, 188, 170)
-        ' The fill belongs to the shape begun by AddShape, so it follows the rectangle call.
+        ' The fill is set first, so the rectangle drawn next takes it.
         FlashMovie.SHAPE_SetImageFill(CInt(ImageIndex), SWFFillImageMode.imgFillImage)
+        FlashMovie.SHAPE_Rectangle(0, 0, 188, 170)
         FlashMovie.PlaceShape(CInt(ShapeIndex), FlashMovie.CurrentMaxDepth)
         FlashMovie.ShowFrame(1)
 

@@ -46,6 +46,10 @@ Public Class Form1Test
         Dim shapeId = U(2)
         Assert.Equal({0, 188 * 20, 310 * 20, 480 * 20}, Rect())
         Assert.Equal({1, &H41, bitmapId}, {U(1), U(1), U(2)})
+        ' Past the matrix and the style counts, the rectangle's fill.
+        Bits(1) : Bits(Bits(5) * 2) : Bits(1) : Bits(Bits(5) * 2) : Bits((8 - bit) Mod 8)
+        Bits(22) : Bits(Bits(5) * 2)
+        Assert.Equal(1, Bits(1))
 
         ' PlaceObject2: flags, depth, character.
         Dim placed = at(26).Select(Function(t) BitConverter.ToInt32(data, t(1) + 1))

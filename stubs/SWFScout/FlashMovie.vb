@@ -15,7 +15,7 @@ Public MustInherit Class FlashMovie
     Private ReadOnly fontSizes As New Dictionary(Of Integer, Integer)
     Private ReadOnly imageSizes As New Dictionary(Of Integer, Integer())
     Private stage(), shapeRect() As Integer
-    Private stageHeight, frameRate, version, frames, lastId, maxDepth, fillImage As Integer
+    Private stageHeight, frameRate, version, frames, lastId, maxDepth, fillImage, rectFill As Integer
     Private fillMode As SWFFillImageMode
     Private bottomLeft As Boolean
 
@@ -77,8 +77,10 @@ Public MustInherit Class FlashMovie
         Return NextId()
     End Function
 
+    ' The rectangle takes the fill set before it.
     Public Sub SHAPE_Rectangle(x1 As Integer, y1 As Integer, x2 As Integer, y2 As Integer)
         shapeRect = Box(x1, y1, x2, y2)
+        rectFill = If(fillImage > 0, 1, 0)
     End Sub
 
     Public Sub SHAPE_SetImageFill(imageId As Integer, mode As SWFFillImageMode)
@@ -99,7 +101,7 @@ Public MustInherit Class FlashMovie
         Dim sx = CInt(w * 65536L \ size(0)), sy = CInt(h * 65536L \ size(1)), e = SwfWriter.Width(w, h)
         t.Bits(1, 1) : t.Fields(sx, sy) : t.Bits(0, 1) : t.Fields(r(0), r(2)) : t.Align()
         t.UI(0, 1) : t.Bits(1, 4) : t.Bits(0, 4) ' no line styles; one fill bit
-        t.Bits(5, 6) : t.Fields(r(0), r(2)) : t.Bits(1, 1) ' move to the corner, fill 1
+        t.Bits(5, 6) : t.Fields(r(0), r(2)) : t.Bits(rectFill, 1) ' move to the corner, in that fill
         Dim edges = {w, 0, 0, h, -w, 0, 0, -h}
         For i = 0 To 6 Step 2
             t.Bits(&H3, 2) : t.Bits(e - 2, 4) : t.Bits(1, 1) : t.Bits(edges(i), e) : t.Bits(edges(i + 1), e)
