@@ -20,26 +20,26 @@ Public Class Form1
         Dim fontIndex As Integer
         fontIndex = FlashMovie.AddFont("Arial", 12, True, False, False, False, 0)
 
-        Dim textindex
+        Dim textindex As Integer
         textindex = FlashMovie.AddText("PNG with transparency Sample", 0, 0, 0, 255, fontIndex, 50, 130, 380, 200)
-        FlashMovie.PlaceText(CInt(textindex), FlashMovie.CurrentMaxDepth)
+        FlashMovie.PlaceText(textindex, FlashMovie.CurrentMaxDepth)
 
         ' The image is added between connecting and disconnecting the loader, so it lands in this
         ' movie's library.
         imgLoader.ConnectToSWFLibrary(FlashMovie)
 
 
-        Dim ImageIndex
+        Dim ImageIndex As Integer
         ImageIndex = imgLoader.AddImageFromFileNameEx("TransparentPNG.png")
         imgLoader.DisconnectFromSWFLibrary()
 
 
-        Dim ShapeIndex
+        Dim ShapeIndex As Integer
         ShapeIndex = FlashMovie.AddShape()
         ' The fill is set first, so the rectangle drawn next takes it.
-        FlashMovie.SHAPE_SetImageFill(CInt(ImageIndex), SWFFillImageMode.imgFillImage)
+        FlashMovie.SHAPE_SetImageFill(ImageIndex, SWFFillImageMode.imgFillImage)
         FlashMovie.SHAPE_Rectangle(0, 0, 188, 170)
-        FlashMovie.PlaceShape(CInt(ShapeIndex), FlashMovie.CurrentMaxDepth)
+        FlashMovie.PlaceShape(ShapeIndex, FlashMovie.CurrentMaxDepth)
         FlashMovie.ShowFrame(1)
 
         FlashMovie.EndMovie()
